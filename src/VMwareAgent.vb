@@ -408,6 +408,7 @@ Public Class VMwareAgent
 
             If IsNothing(VM) = False Then
                 Dim x = VM.Network
+                Return String.Join(", ", returnGuestNicIPAddressFromVM(VM))
             End If
 
         Catch ex As Exception
@@ -922,10 +923,11 @@ Public Class VMwareAgent
             ' Read in the latest page of events.
             Dim events As VMware.Vim.Event() = eventCollectorEntityView.LatestPage
 
+            Dim messages As New List(Of String)
             For Each e As VMware.Vim.Event In events
-                Debug.WriteLine("")
-
+                messages.Add(e.FullFormattedMessage)
             Next
+            Return messages
 
         Catch ex As Exception
             Debug.WriteLine("")
@@ -972,7 +974,14 @@ Public Class VMwareAgent
 
                     Dim children As VirtualMachineSnapshotTree() = snapInfo.RootSnapshotList.ToArray
 
-                    Debug.WriteLine("")
+                    ' Searched one level at a time; each entry's ChildSnapshotList holds the level below it.
+                    Do While children.Length > 0
+                        Dim current As VirtualMachineSnapshotTree = children.FirstOrDefault(Function(c) c.Snapshot.Value = snapInfo.CurrentSnapshot.Value)
+                        If IsNothing(current) = False Then
+                            Return current
+                        End If
+                        children = children.Where(Function(c) IsNothing(c.ChildSnapshotList) = False).SelectMany(Function(c) c.ChildSnapshotList).ToArray
+                    Loop
                 End If
             End If
 
@@ -1061,7 +1070,7 @@ Public Class VMwareAgent
         Try
             Folders = vmClient.FindEntityViews(GetType(VMware.Vim.Folder), Nothing, Nothing, Nothing)
 
-            Debug.WriteLine("")
+            Return Folders
         Catch ex As Exception
             Debug.WriteLine("")
 
@@ -1074,7 +1083,7 @@ Public Class VMwareAgent
         Try
             Filter.Add("MoRef.Value", FolderID)
             Folders = vmClient.FindEntityViews(GetType(VMware.Vim.Folder), Nothing, Filter, Nothing)
-
+            Return Folders
 
         Catch ex As Exception
 
@@ -1119,6 +1128,7 @@ Public Class VMwareAgent
 
     Public Function getClusters()
         Try
+            Return getAllClusterComputeRessources()
 
         Catch ex As Exception
 

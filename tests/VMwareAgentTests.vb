@@ -149,6 +149,34 @@ Public Class VMwareAgentTests
     End Sub
 
     <Fact>
+    Public Sub APowerChangeShowsInTheLatestEvents()
+        Assert.True(Agent.PowerOffGuest("vm-20"))
+        Assert.Equal("app01 is powered off", Agent.getLatestEvents()(0))
+    End Sub
+
+    <Fact>
+    Public Sub GetCurrentSnapShotFindsTheCurrentEntryOfTheTree()
+        Assert.Equal("snapshot-31", CType(Agent.getCurrentSnapShot("vm-18"), VirtualMachineSnapshotTree).Snapshot.Value)
+        Assert.Null(Agent.getCurrentSnapShot("vm-19"))
+    End Sub
+
+    <Fact>
+    Public Sub ListsFoldersAndFindsOneById()
+        Assert.Equal(3, Agent.getAllFolders().Count)
+        Assert.Equal("vm", CType(Agent.getFolderByFolderID("group-v3"), List(Of EntityViewBase)).Single.Name)
+    End Sub
+
+    <Fact>
+    Public Sub GetClustersGivesTheCluster()
+        Assert.Equal("Cluster-01", CType(Agent.getClusters(), List(Of vmCluster)).Single.Name)
+    End Sub
+
+    <Fact>
+    Public Sub GetIPAddressesFromVMJoinsTheIPv4Addresses()
+        Assert.Equal("192.0.2.21, 198.51.100.21", Agent.getIPAddressesFromVM(Agent.getVMByMoRef("vm-18")))
+    End Sub
+
+    <Fact>
     Public Sub GetPerfWritesTheCPUUsage()
         Dim output As New DebugLines
         Trace.Listeners.Add(output)
