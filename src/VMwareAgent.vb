@@ -100,7 +100,7 @@ Public Class VMwareAgent
                     Try
                         ' _SesstionID and _vmCredential come from the last Login call; Login
                         ' stores the credential before it tries to connect.
-                        If vmSessionMgr.SessionIsActive(_SesstionID, _vmCredential.Username) = False Then
+                        If vmSessionMgr.SessionIsActive(_SesstionID, _vmCredential.Username) = True Then
                             StatusMessage = "SessionerManager Connected " & _SesstionID
                             RaiseEvent ErrorMessage(StatusMessage)
                             Return True

@@ -35,6 +35,12 @@ Public Class VMwareAgentTests
     End Sub
 
     <Fact>
+    Public Sub IsConnectedKeepsALiveSession()
+        Assert.True(Agent.isConnected())
+        Assert.Equal("SessionerManager Connected " & Agent.vmUserSession.Key, Agent.StatusMessage)
+    End Sub
+
+    <Fact>
     Public Sub IsConnectedLogsInAgainWhenTheServerEndedTheSession()
         Assert.False(New VMwareAgent().isConnected())
 
