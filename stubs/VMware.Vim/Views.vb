@@ -128,7 +128,7 @@ Public Class HostNetworkSystem
 
     ''' <summary>One hint for each of the devices that the host has.</summary>
     Public Function QueryNetworkHint(device As String()) As PhysicalNicHintInfo()
-        Dim host As HostSystem = Client.Server.FindEntities(GetType(HostSystem), Nothing).First(Function(h) DirectCast(h, HostSystem).ConfigManager.NetworkSystem.Value = MoRef.Value)
+        Dim host As HostSystem = Client.Server.Hosts.First(Function(h) h.ConfigManager.NetworkSystem.Value = MoRef.Value)
         Return device.Where(Function(d) host.Config.Network.Pnic.Any(Function(p) p.Device = d)).Select(Function(d) New PhysicalNicHintInfo With {.Device = d}).ToArray
     End Function
 End Class
