@@ -90,6 +90,7 @@ Namespace Global.FGGeneral
 
     Public Enum InterfaceOperationalStatus
         Up = 1
+        Down = 2
     End Enum
 
     Public Enum InterfaceAdminStatus

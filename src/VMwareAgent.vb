@@ -199,7 +199,7 @@ Public Class VMwareAgent
         Dim Filter As New Specialized.NameValueCollection
         Try
             Dim watch As System.Diagnostics.Stopwatch = System.Diagnostics.Stopwatch.StartNew()
-            Filter.Add("Summary.Datastore", DataStore)
+            Filter.Add("Summary.Datastore", "^" & Text.RegularExpressions.Regex.Escape(DataStore) & "$")
             Dim datastores As List(Of VMware.Vim.EntityViewBase) = vmClient.FindEntityViews(GetType(VMware.Vim.Datastore), Nothing, Filter, Nothing)
             ' The stopwatch stops before RefreshDatastore, so response counts only the lookup
             ' round trip, not the refresh.
@@ -383,7 +383,7 @@ Public Class VMwareAgent
         Dim directvm As New List(Of VMware.Vim.EntityViewBase)
         Dim Filter As New Specialized.NameValueCollection
         Try
-            Filter.Add("Summary.Vm", vmID)
+            Filter.Add("Summary.Vm", "^" & Text.RegularExpressions.Regex.Escape(vmID) & "$")
             directvm = vmClient.FindEntityViews(GetType(VMware.Vim.VirtualMachine), Nothing, Filter, Nothing)
             If IsNothing(directvm) = False Then
                 ' An empty list makes (0) throw; the Catch turns that into Nothing.
@@ -423,7 +423,7 @@ Public Class VMwareAgent
         Dim directvm As New List(Of VMware.Vim.EntityViewBase)
         Dim Filter As New Specialized.NameValueCollection
         Try
-            Filter.Add("Summary.Config.InstanceUuid", vmInstaunceUUID)
+            Filter.Add("Summary.Config.InstanceUuid", "^" & Text.RegularExpressions.Regex.Escape(vmInstaunceUUID) & "$")
             directvm = vmClient.FindEntityViews(GetType(VMware.Vim.VirtualMachine), Nothing, Filter, Nothing)
             If IsNothing(directvm) = False Then
                 Return directvm(0)
@@ -749,7 +749,7 @@ Public Class VMwareAgent
         Dim directhost As New List(Of VMware.Vim.EntityViewBase)
         Dim filter As New Specialized.NameValueCollection
         Try
-            filter.Add("Summary.Host", HostID)
+            filter.Add("Summary.Host", "^" & Text.RegularExpressions.Regex.Escape(HostID) & "$")
             directhost = vmClient.FindEntityViews(GetType(VMware.Vim.HostSystem), Nothing, filter, Nothing)
 
             If IsNothing(directhost) = False Then
@@ -777,7 +777,7 @@ Public Class VMwareAgent
         Dim directhost As New List(Of VMware.Vim.EntityViewBase)
         Dim filter As New Specialized.NameValueCollection
         Try
-            filter.Add("Summary.Hardware.Uuid", UUID)
+            filter.Add("Summary.Hardware.Uuid", "^" & Text.RegularExpressions.Regex.Escape(UUID) & "$")
             directhost = vmClient.FindEntityViews(GetType(VMware.Vim.HostSystem), Nothing, filter, Nothing)
 
             If IsNothing(directhost) = False Then
@@ -879,11 +879,11 @@ Public Class VMwareAgent
 
                         newIFCP.IfDescr = pNic.Device
                         newIFCP.NodeIfName = pNic.Device
-                        ' SpeedMb times 1000, e.g. a 10000 Mb link gives 10,000,000.
-                        newIFCP.IfSpeed = pNic.LinkSpeed.SpeedMb * 1000
-                        ' Operational and admin status are always set Up; the NIC's link state is
-                        ' not read.
-                        newIFCP.IfOperStatus = InterfaceOperationalStatus.Up
+                        ' SpeedMb times 1000, e.g. a 10000 Mb link gives 10,000,000; a NIC whose
+                        ' link is down has no LinkSpeed, so it gets speed 0 and is Down.
+                        newIFCP.IfSpeed = If(IsNothing(pNic.LinkSpeed), 0, pNic.LinkSpeed.SpeedMb * 1000)
+                        ' Admin status is always set Up.
+                        newIFCP.IfOperStatus = If(IsNothing(pNic.LinkSpeed), InterfaceOperationalStatus.Down, InterfaceOperationalStatus.Up)
                         newIFCP.IfAdminStatus = InterfaceAdminStatus.Up
                         newIFCP.IfType = InterfaceTypeList.ethernetCsmacd
                         newIFCP.IfPhysAddress = pNic.Mac.ToString
@@ -922,6 +922,7 @@ Public Class VMwareAgent
             eventCollectorEntityView.SetCollectorPageSize(1000)
             ' Read in the latest page of events.
             Dim events As VMware.Vim.Event() = eventCollectorEntityView.LatestPage
+            eventCollectorEntityView.DestroyCollector()
 
             Dim messages As New List(Of String)
             For Each e As VMware.Vim.Event In events
@@ -1081,7 +1082,7 @@ Public Class VMwareAgent
         Dim Folders As New List(Of VMware.Vim.EntityViewBase)
         Dim Filter As New Specialized.NameValueCollection
         Try
-            Filter.Add("MoRef.Value", FolderID)
+            Filter.Add("MoRef.Value", "^" & Text.RegularExpressions.Regex.Escape(FolderID) & "$")
             Folders = vmClient.FindEntityViews(GetType(VMware.Vim.Folder), Nothing, Filter, Nothing)
             Return Folders
 
@@ -1099,7 +1100,7 @@ Public Class VMwareAgent
         Dim allDatacenterList As New List(Of vmDatacenter)
         Dim Filter As New Specialized.NameValueCollection
         Try
-            Filter.Add("name", Name)
+            Filter.Add("name", "^" & Text.RegularExpressions.Regex.Escape(Name) & "$")
             Datacenters = vmClient.FindEntityViews(GetType(VMware.Vim.Datacenter), Nothing, Filter, Nothing)
             If IsNothing(Datacenters) = False Then
                 For Each Datacenter As Datacenter In Datacenters

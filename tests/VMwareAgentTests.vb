@@ -66,6 +66,7 @@ Public Class VMwareAgentTests
         Assert.Equal(0, data.Loss)
         Assert.Equal(1099511627776 - 824633720832, data.usedstorage)
         Assert.Equal(100, Agent.getDatastoreData("datastore-99").Loss)
+        Assert.Equal(100, Agent.getDatastoreData("datastore-1").Loss)
     End Sub
 
     <Fact>
@@ -84,6 +85,7 @@ Public Class VMwareAgentTests
         Assert.False(Agent.ShutdownGuest("vm-18"))
         Assert.False(Agent.RestartGuest("vm-19"))
         Assert.False(Agent.PowerOnGuest("vm-99"))
+        Assert.False(Agent.PowerOnGuest("vm-1"))
     End Sub
 
     <Fact>
@@ -91,6 +93,7 @@ Public Class VMwareAgentTests
         Assert.Equal("web01", Agent.getVMByMoRef("vm-18").Name)
         Assert.Equal("vm-19", Agent.getVMByInstanceUUID("5010c3d4-5e6f-7a8b-9c0d-1e2f3a4b5c6d").MoRef.Value)
         Assert.Null(Agent.getVMByMoRef("vm-99"))
+        Assert.Null(Agent.getVMByInstanceUUID("5010c3d4"))
     End Sub
 
     <Fact>
@@ -118,6 +121,7 @@ Public Class VMwareAgentTests
         Assert.Equal(50, Agent.getHostCPUPerf("4c4c4544-0042-4b10-8031-c2c04f4d3632").avgval)
         Assert.Equal(100, Agent.getHostMemPerf("no-such-host").Loss)
         Assert.Equal(100, Agent.getHostCPUPerf("no-such-host").Loss)
+        Assert.Equal(100, Agent.getHostMemPerf("4c4c4544").Loss)
     End Sub
 
     <Fact>
@@ -130,8 +134,11 @@ Public Class VMwareAgentTests
     <Fact>
     Public Sub PhysicalNicsBecomeInterfaceRecords()
         Dim nics As List(Of SNMP_Interface_status) = Agent.getPhysicalNicsFromHostByMoRef("host-10")
-        Assert.Equal({"vmnic0", "vmnic1"}, nics.Select(Function(n) n.IfDescr))
+        Assert.Equal({"vmnic0", "vmnic1", "vmnic2"}, nics.Select(Function(n) n.IfDescr))
         Assert.Equal(10000000, nics(0).IfSpeed)
+        Assert.Equal(0, nics(1).IfSpeed)
+        Assert.Equal(InterfaceOperationalStatus.Down, nics(1).IfOperStatus)
+        Assert.Empty(Agent.getPhysicalNicsFromHostByMoRef("host-1"))
         Assert.Equal("00:50:56:a1:00:01", nics(0).IfPhysAddress)
         Assert.Equal(InterfaceTypeList.ethernetCsmacd, nics(0).IfType)
     End Sub
@@ -143,6 +150,7 @@ Public Class VMwareAgentTests
         Assert.Equal("Folder-group-v3", datacenter.VMFolder)
         Assert.Equal(datacenter.vmMoref, Agent.getDatacenterByName("dc-main").vmMoref)
         Assert.Null(Agent.getDatacenterByName("DC-Other"))
+        Assert.Null(Agent.getDatacenterByName("DC"))
     End Sub
 
     <Fact>
@@ -170,6 +178,7 @@ Public Class VMwareAgentTests
     Public Sub ListsFoldersAndFindsOneById()
         Assert.Equal(3, Agent.getAllFolders().Count)
         Assert.Equal("vm", CType(Agent.getFolderByFolderID("group-v3"), List(Of EntityViewBase)).Single.Name)
+        Assert.Null(Agent.getFolderByFolderID("group-v"))
     End Sub
 
     <Fact>

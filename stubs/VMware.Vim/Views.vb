@@ -264,6 +264,10 @@ Public Class EventHistoryCollector
         Client.Server.Collectors(MoRef.Value) = maxCount
     End Sub
 
+    Public Sub DestroyCollector()
+        Client.Server.Collectors.Remove(MoRef.Value)
+    End Sub
+
     ''' <summary>The newest events first, as many as the page size.</summary>
     Public ReadOnly Property LatestPage As [Event]()
         Get

@@ -5,6 +5,7 @@ Imports System.IO
 Imports System.Reflection
 Imports System.Text.Json
 Imports System.Text.Json.Serialization
+Imports System.Text.RegularExpressions
 
 Public Class VimServer
     Friend Shared ReadOnly Json As New JsonSerializerOptions With {.IncludeFields = True, .PropertyNameCaseInsensitive = True}
@@ -25,6 +26,7 @@ Public Class VimServer
 
     Private ReadOnly _sessions As New Dictionary(Of String, String)
     Friend ReadOnly Collectors As New Dictionary(Of String, Integer)
+    Private _collectorCount As Integer
 
     Shared Sub New()
         Json.Converters.Add(New JsonStringEnumConverter())
@@ -77,8 +79,8 @@ Public Class VimServer
 
     ''' <summary>
     ''' The entities of viewType whose property at each filter key, a dotted path such as
-    ''' "Summary.Vm" matched ignoring case, reads as that entry's text, ignoring case; a reference
-    ''' reads as its Value, an enum as its name.
+    ''' "Summary.Vm" matched ignoring case, holds a match of that entry's regular expression,
+    ''' ignoring case; a reference reads as its Value, an enum as its name.
     ''' </summary>
     Friend Function FindEntities(viewType As Type, filter As NameValueCollection) As List(Of EntityViewBase)
         Dim all As IEnumerable(Of EntityViewBase) = Datacenters.Cast(Of EntityViewBase).Concat(Folders).Concat(Clusters).Concat(Hosts).Concat(Datastores).Concat(VirtualMachines)
@@ -92,7 +94,7 @@ Public Class VimServer
             value = value.GetType().GetField(name, BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.IgnoreCase)?.GetValue(value)
         Next
         If TypeOf value Is ManagedObjectReference Then value = DirectCast(value, ManagedObjectReference).Value
-        Return value IsNot Nothing AndAlso String.Equals(value.ToString, text, StringComparison.OrdinalIgnoreCase)
+        Return value IsNot Nothing AndAlso Regex.IsMatch(value.ToString, text, RegexOptions.IgnoreCase)
     End Function
 
     ''' <summary>Moves the VM into state when it is in one of the states from, and logs it; else refuses.</summary>
@@ -106,7 +108,8 @@ Public Class VimServer
     End Sub
 
     Friend Function CreateCollector() As ManagedObjectReference
-        Dim collector As New ManagedObjectReference("EventHistoryCollector", "collector-" & (Collectors.Count + 1))
+        _collectorCount += 1
+        Dim collector As New ManagedObjectReference("EventHistoryCollector", "collector-" & _collectorCount)
         Collectors.Add(collector.Value, 10)
         Return collector
     End Function
