@@ -13,7 +13,7 @@ Public Class VMwareAgent
     Public vmSessionMgr As VMware.Vim.SessionManager
     Public StatusMessage As String
     Private _vmCredential As DeviceCredential
-    Private _SesstionID As String
+    Private _SessionID As String
     Private _Server As String
 
 
@@ -36,7 +36,7 @@ Public Class VMwareAgent
                     vmUserSession = LoginVMware(Server, VMCredential.Username, VMCredential.Password)
                     If IsNothing(vmUserSession) = False Then
                         ' The session key is kept for the SessionIsActive check in isConnected.
-                        _SesstionID = vmUserSession.Key
+                        _SessionID = vmUserSession.Key
                         StatusMessage = "Connected to " & _Server
                         RaiseEvent ErrorMessage(StatusMessage)
                         Return True
@@ -98,21 +98,21 @@ Public Class VMwareAgent
             If IsNothing(vmClient) = False Then
                 If IsNothing(vmSessionMgr) = False Then
                     Try
-                        ' _SesstionID and _vmCredential come from the last Login call; Login
+                        ' _SessionID and _vmCredential come from the last Login call; Login
                         ' stores the credential before it tries to connect.
-                        If vmSessionMgr.SessionIsActive(_SesstionID, _vmCredential.Username) = True Then
-                            StatusMessage = "SessionerManager Connected " & _SesstionID
+                        If vmSessionMgr.SessionIsActive(_SessionID, _vmCredential.Username) = True Then
+                            StatusMessage = "SessionerManager Connected " & _SessionID
                             RaiseEvent ErrorMessage(StatusMessage)
                             Return True
                         Else
-                            ' A successful Login replaces vmSessionMgr and _SesstionID, so the
+                            ' A successful Login replaces vmSessionMgr and _SessionID, so the
                             ' message below shows the new key.
                             If Login(_Server, _vmCredential) = False Then
                                 StatusMessage = "Reconnect Failed"
                                 RaiseEvent ErrorMessage(StatusMessage)
                                 Return False
                             Else
-                                StatusMessage = "Reconnect Success " & _SesstionID
+                                StatusMessage = "Reconnect Success " & _SessionID
                                 RaiseEvent ErrorMessage(StatusMessage)
                                 Return True
                             End If
@@ -124,13 +124,13 @@ Public Class VMwareAgent
                             RaiseEvent ErrorMessage(StatusMessage)
                             Return False
                         Else
-                            StatusMessage = "Reconnect Success " & _SesstionID
+                            StatusMessage = "Reconnect Success " & _SessionID
                             RaiseEvent ErrorMessage(StatusMessage)
                             Return True
                         End If
 
                     Catch ex As WebException
-                        StatusMessage = ex.Message.ToString & " " & _SesstionID
+                        StatusMessage = ex.Message.ToString & " " & _SessionID
                         RaiseEvent ErrorMessage(StatusMessage)
                         Return False
                     End Try
