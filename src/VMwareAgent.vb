@@ -667,7 +667,7 @@ Public Class VMwareAgent
 
             Debug.WriteLine("CPU")
             For Each PerfCounter As PerfCounterInfo In QueryPerfCounter
-                If PerfCounter.GroupInfo.Key = "cpu" And PerfCounter.NameInfo.Key = "usage" And PerfCounter.RollupType = 0 Then
+                If PerfCounter.GroupInfo.Key = "cpu" And PerfCounter.NameInfo.Key = "usage" And PerfCounter.RollupType = PerfSummaryType.average Then
                     Debug.WriteLine("Perf.: " & PerfCounter.Key & " " & PerfCounter.GroupInfo.Key & "." & PerfCounter.NameInfo.Key & "." & PerfCounter.UnitInfo.Key & " " & PerfCounter.RollupType.ToString)
                 End If
             Next
