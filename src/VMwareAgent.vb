@@ -84,10 +84,10 @@ Public Class VMwareAgent
         Catch ex As VimException
             ' Failures are only raised as events; the caller sees Nothing and Login turns it into
             ' False.
-            RaiseEvent ErrorMessage(ex.Message.ToString)
+            RaiseEvent ErrorMessage(ex.Message)
             Return Nothing
         Catch ex As Exception
-            RaiseEvent ErrorMessage(ex.Message.ToString)
+            RaiseEvent ErrorMessage(ex.Message)
             Return Nothing
         End Try
 
@@ -130,7 +130,7 @@ Public Class VMwareAgent
                         End If
 
                     Catch ex As WebException
-                        StatusMessage = ex.Message.ToString & " " & _SessionID
+                        StatusMessage = ex.Message & " " & _SessionID
                         RaiseEvent ErrorMessage(StatusMessage)
                         Return False
                     End Try
@@ -146,7 +146,7 @@ Public Class VMwareAgent
                 Return False
             End If
         Catch ex As Exception
-            StatusMessage = ex.Message.ToString
+            StatusMessage = ex.Message
             RaiseEvent ErrorMessage(StatusMessage)
             Return False
         End Try
@@ -407,7 +407,6 @@ Public Class VMwareAgent
         Try
 
             If IsNothing(VM) = False Then
-                Dim x = VM.Network
                 Return String.Join(", ", returnGuestNicIPAddressFromVM(VM))
             End If
 
@@ -576,7 +575,7 @@ Public Class VMwareAgent
                             If IsNothing(nic.IpAddress) = False Then
                                 For d As Integer = 0 To nic.IpAddress.Count - 1
                                     If nic.IpAddress(d).Contains(".") Then
-                                        IPAddresses.Add(nic.IpAddress(d).ToString)
+                                        IPAddresses.Add(nic.IpAddress(d))
                                     End If
 
                                 Next
@@ -590,7 +589,7 @@ Public Class VMwareAgent
 
             Return IPAddresses
         Catch ex As Exception
-            Debug.WriteLine("Error in returnGuestNicIPAddressFromVM " & ex.Message.ToString)
+            Debug.WriteLine("Error in returnGuestNicIPAddressFromVM " & ex.Message)
             Return IPAddresses
         End Try
     End Function
@@ -873,7 +872,7 @@ Public Class VMwareAgent
                     For Each pNic As PhysicalNic In host.Config.Network.Pnic
                         Dim pNicHintArray(0) As String
                         pNicHintArray(0) = pNic.Device.ToString
-                        Dim queryPNicHintResult As PhysicalNicHintInfo() = hostNetworkSystemEntityView.QueryNetworkHint(pNicHintArray.ToArray)
+                        Dim queryPNicHintResult As PhysicalNicHintInfo() = hostNetworkSystemEntityView.QueryNetworkHint(pNicHintArray)
 
                         Dim newIFCP As New SNMP_Interface_status
 
@@ -897,7 +896,7 @@ Public Class VMwareAgent
 
             Return ifcpTableList
         Catch ex As Exception
-            Debug.WriteLine("Error in getPhysicalNicsFromHost " & ex.Message.ToString)
+            Debug.WriteLine("Error in getPhysicalNicsFromHost " & ex.Message)
             Return ifcpTableList
         Finally
 
@@ -973,7 +972,7 @@ Public Class VMwareAgent
                 If IsNothing(VM.Snapshot) = False Then
                     Dim snapInfo As VirtualMachineSnapshotInfo = VM.Snapshot
 
-                    Dim children As VirtualMachineSnapshotTree() = snapInfo.RootSnapshotList.ToArray
+                    Dim children As VirtualMachineSnapshotTree() = snapInfo.RootSnapshotList
 
                     ' Searched one level at a time; each entry's ChildSnapshotList holds the level below it.
                     Do While children.Length > 0

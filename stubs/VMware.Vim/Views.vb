@@ -144,7 +144,6 @@ Public Class VirtualMachine
     Public Runtime As VirtualMachineRuntimeInfo
     Public Guest As GuestInfo
     Public Snapshot As VirtualMachineSnapshotInfo
-    Public Network As ManagedObjectReference()
 
     Public Sub PowerOnVM(host As ManagedObjectReference)
         Client.Server.ChangePowerState(MoRef, "is powered on", VirtualMachinePowerState.poweredOn, VirtualMachinePowerState.poweredOff, VirtualMachinePowerState.suspended)
